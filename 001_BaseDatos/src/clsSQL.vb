@@ -107,12 +107,12 @@ Public Class clsSQL
         End Set
     End Property
 
-    Private c_Parametro As clsParametro
-    Public Property Parametro() As clsParametro
+    Private c_Parametro As Global.BaseDatos.clsParametro
+    Public Property Parametro() As Global.BaseDatos.clsParametro
         Get
             Return c_Parametro
         End Get
-        Set(ByVal value As clsParametro)
+        Set(ByVal value As Global.BaseDatos.clsParametro)
             c_Parametro = value
         End Set
     End Property
@@ -193,7 +193,7 @@ Public Class clsSQL
         If Parametros Is Nothing Then
             Parametros = New Collection
         End If
-        Parametro = New clsParametro
+        Parametro = New Global.BaseDatos.clsParametro
         Parametro.Nombre = Nombre
         Parametro.Valor = Valor
         Parametro.Tipo = Tipo
@@ -204,7 +204,7 @@ Public Class clsSQL
         If Parametros Is Nothing Then
             Parametros = New Collection
         End If
-        Parametro = New clsParametro
+        Parametro = New Global.BaseDatos.clsParametro
         Parametro.Nombre = Nombre
         Parametro.Valor = Valor
         Parametro.Direccion = Direccion
@@ -214,7 +214,7 @@ Public Class clsSQL
 
     Public Sub EliminarParametro(ByVal Nombre As String)
         Dim i As Integer = 1
-        For Each Parametro As clsParametro In Parametros
+        For Each Parametro As Global.BaseDatos.clsParametro In Parametros
             If Parametro.Nombre = Nombre Then
                 Parametros.Remove(i)
             End If
@@ -224,7 +224,7 @@ Public Class clsSQL
 
     Public Sub ModificarParametro(ByVal Nombre As String, ByVal NuevoValor As Object, ByVal NuevoTipo As SqlDbType,
                                   ByVal NuevaDireccion As ParameterDirection)
-        For Each Parametro As clsParametro In Parametros
+        For Each Parametro As Global.BaseDatos.clsParametro In Parametros
             If Parametro.Nombre = Nombre Then
                 Parametro.Valor = NuevoValor
                 Parametro.Tipo = NuevoTipo
@@ -244,7 +244,7 @@ Public Class clsSQL
 
         ' Parametros persists between calls, so call InicializarParametros before the next
         ' procedure to avoid sending the previous parameters again.
-        For Each Parametro As clsParametro In Parametros
+        For Each Parametro As Global.BaseDatos.clsParametro In Parametros
             ' AddWithValue infers the SQL type from Valor, and Tipo is never passed to the
             ' command.
             Command.Parameters.AddWithValue(Parametro.Nombre, Parametro.Valor)

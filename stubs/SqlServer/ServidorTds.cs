@@ -20,7 +20,8 @@ namespace SqlServerStandIn
 {
     public class ServidorTds
     {
-        const string Nombre = @"(\[(?:[^\]]|\]\])*\]|[\w.]+)", Literal = @"('(?:[^']|'')*')";
+        const string Parte = @"(?:\[(?:[^\]]|\]\])*\]|\w+)", Nombre = "(" + Parte + @"(?:\." + Parte + ")*)";
+        const string Literal = @"('(?:[^']|'')*')";
         static readonly byte[] Collation = { 0x09, 0x04, 0xD0, 0x00, 0x34 };
         readonly TcpListener escucha;
         public string Carpeta { get; }
