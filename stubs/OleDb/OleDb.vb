@@ -15,17 +15,9 @@ Namespace Global.System.Data.OleDb
     End Class
 
     Public Class OleDbConnection
-        Private c_ConnectionString As String
         Private c_Sqlite As SqliteConnection
 
-        Property ConnectionString() As String
-            Get
-                Return c_ConnectionString
-            End Get
-            Set(ByVal value As String)
-                c_ConnectionString = value
-            End Set
-        End Property
+        Property ConnectionString As String
 
         Friend ReadOnly Property Sqlite() As SqliteConnection
             Get
