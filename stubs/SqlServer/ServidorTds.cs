@@ -132,11 +132,12 @@ namespace SqlServerStandIn
             Ejecutar(db, "ATTACH ':memory:' AS sys; CREATE TABLE sys.objects (object_id int, name nvarchar, type nvarchar); " +
                 "CREATE TABLE sys.columns (object_id int, name nvarchar, system_type_id nvarchar, is_identity bit); " +
                 "CREATE TABLE sys.types (system_type_id nvarchar PRIMARY KEY, name nvarchar)");
+            const string programa = "SQL Server stand-in";
             w.Write((byte)0xAD);
-            w.Write((short)(1 + 4 + 1 + 20 + 4));
+            w.Write((short)(1 + 4 + 1 + 2 * programa.Length + 4));
             w.Write((byte)1);
             w.Write(new byte[] { 0x74, 0, 0, 4 });
-            BVarChar(w, "SQL Server stand-in");
+            BVarChar(w, programa);
             w.Write(new byte[] { 11, 0, 0, 0 });
             w.Write((byte)0xE3); // ENVCHANGE: the collation that SqlClient writes with string parameters
             w.Write((short)8);
@@ -243,7 +244,7 @@ namespace SqlServerStandIn
 
         static void Error(BinaryWriter w, Exception e, byte done)
         {
-            string mensaje = e is SqliteException ? e.Message.Replace("SQLite error" + Environment.NewLine, "") : e.Message;
+            string mensaje = e.Message;
             var b = new BinaryWriter(new MemoryStream());
             b.Write(50000);
             b.Write((byte)1);
@@ -390,7 +391,7 @@ namespace SqlServerStandIn
                 case "bit": return new byte[] { 0x68, 1 };
                 case "float": case "real": case "decimal": case "numeric": case "money": case "smallmoney": return new byte[] { 0x6D, 8 };
                 case "datetime": case "smalldatetime": case "date": return new byte[] { 0x6F, 8 };
-                default: return new byte[] { 0xE7, 0xFF, 0xFF, 0x09, 0x04, 0xD0, 0x00, 0x34 }; // nvarchar(max)
+                default: return new byte[] { 0xE7, 0xFF, 0xFF, Collation[0], Collation[1], Collation[2], Collation[3], Collation[4] }; // nvarchar(max)
             }
         }
 
