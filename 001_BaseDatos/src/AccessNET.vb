@@ -73,12 +73,15 @@ Public Class clsAccess
 
     Sub EjecutarQuery(ByVal Query As String)
         AbrirConexion()
-        ' Each call replaces the adapter and DataSet, so earlier results are gone once this runs.
-        DataAdapter = New OleDbDataAdapter(Query, Connection)
-        DataSet = New DataSet()
-        DataAdapter.Fill(DataSet)
-        SacarNulosDataSet(DataSet)
-        CerrarConexion()
+        Try
+            ' Each call replaces the adapter and DataSet, so earlier results are gone once this runs.
+            DataAdapter = New OleDbDataAdapter(Query, Connection)
+            DataSet = New DataSet()
+            DataAdapter.Fill(DataSet)
+            SacarNulosDataSet(DataSet)
+        Finally
+            CerrarConexion()
+        End Try
     End Sub
 
     Private Sub SacarNulosDataSet(ByRef DataSet1 As DataSet)
@@ -88,13 +91,17 @@ Public Class clsAccess
         If DataSet1.Tables.Count > 0 Then
             For Each Fila In DataSet1.Tables(0).Rows
                 For Each columna In DataSet1.Tables(0).Columns
-                    ' A null string becomes "", a null date becomes Date.MinValue, and any other
-                    ' type gets 0.
+                    ' A null string becomes "", a null date becomes Date.MinValue, a null GUID
+                    ' Guid.Empty, a null binary an empty array, and any other type gets 0.
                     If IsDBNull(Fila.Item(columna)) Then
                         If columna.DataType.ToString = "System.String" Then
                             Fila.Item(columna) = ""
                         ElseIf columna.DataType.ToString = "System.DateTime" Then
                             Fila.Item(columna) = Date.MinValue
+                        ElseIf columna.DataType.ToString = "System.Guid" Then
+                            Fila.Item(columna) = Guid.Empty
+                        ElseIf columna.DataType.ToString = "System.Byte[]" Then
+                            Fila.Item(columna) = New Byte() {}
                         Else
                             Fila.Item(columna) = 0
                         End If

@@ -177,11 +177,14 @@ Public Class clsSQL
     ''' </summary>
     Public Sub EjecutarQuery(ByVal Query As String)
         Me.AbrirConexion()
-        DataAdapter = New SqlDataAdapter(Query, Connection)
-        DataSet = New DataSet()
-        DataAdapter.Fill(DataSet)
-        Me.SacarNulosDataSet(DataSet)
-        Me.CerrarConexion()
+        Try
+            DataAdapter = New SqlDataAdapter(Query, Connection)
+            DataSet = New DataSet()
+            DataAdapter.Fill(DataSet)
+            Me.SacarNulosDataSet(DataSet)
+        Finally
+            Me.CerrarConexion()
+        End Try
     End Sub
 
     Public Sub InicializarParametros()
@@ -217,8 +220,9 @@ Public Class clsSQL
         For Each Parametro As Global.BaseDatos.clsParametro In Parametros
             If Parametro.Nombre = Nombre Then
                 Parametros.Remove(i)
+            Else
+                i = i + 1
             End If
-            i = i + 1
         Next
     End Sub
 
@@ -235,56 +239,63 @@ Public Class clsSQL
 
     Public Sub LlamarStoredProcedure(ByVal NombreStoredProcedure As String)
         Me.AbrirConexion()
-        Command = New SqlCommand(NombreStoredProcedure, Connection)
-        Command.CommandType = CommandType.StoredProcedure
+        Try
+            Command = New SqlCommand(NombreStoredProcedure, Connection)
+            Command.CommandType = CommandType.StoredProcedure
 
-        If Parametros Is Nothing Then
-            Parametros = New Collection
-        End If
+            If Parametros Is Nothing Then
+                Parametros = New Collection
+            End If
 
-        ' Parametros persists between calls, so call InicializarParametros before the next
-        ' procedure to avoid sending the previous parameters again.
-        For Each Parametro As Global.BaseDatos.clsParametro In Parametros
-            ' AddWithValue infers the SQL type from Valor, and Tipo is never passed to the
-            ' command.
-            Command.Parameters.AddWithValue(Parametro.Nombre, Parametro.Valor)
-            Command.Parameters(Parametro.Nombre).Direction = Parametro.Direccion
-        Next
+            ' Parametros persists between calls, so call InicializarParametros before the next
+            ' procedure to avoid sending the previous parameters again.
+            For Each Parametro As Global.BaseDatos.clsParametro In Parametros
+                ' AddWithValue infers the SQL type from Valor, and Tipo is never passed to the
+                ' command.
+                Command.Parameters.AddWithValue(Parametro.Nombre, Parametro.Valor)
+                Command.Parameters(Parametro.Nombre).Direction = Parametro.Direccion
+            Next
 
-        DataAdapter = New SqlDataAdapter(Command)
-        DataSet = New DataSet()
-        DataAdapter.Fill(DataSet)
-        Me.SacarNulosDataSet(DataSet)
-        Me.CerrarConexion()
+            DataAdapter = New SqlDataAdapter(Command)
+            DataSet = New DataSet()
+            DataAdapter.Fill(DataSet)
+            Me.SacarNulosDataSet(DataSet)
+        Finally
+            Me.CerrarConexion()
+        End Try
     End Sub
 
     Public Sub LlamarStoredProcedure(ByVal NombreStoredProcedure As String, ByVal NombresParametros As Collection,
                                      ByVal ValoresParametros As Collection, ByVal TiposParametros As Collection)
         Me.AbrirConexion()
-        Command = New SqlCommand(NombreStoredProcedure, Connection)
-        Command.CommandType = CommandType.StoredProcedure
-        ' All three collections are read with the same 1-based index, so each must have at least
-        ' as many items as NombresParametros.
-        For i As Integer = 1 To NombresParametros.Count
-            ' Every parameter is sent as NVarChar. A value that is Nothing or empty is sent as
-            ' DBNull.
-            Command.Parameters.Add(NombresParametros(i), SqlDbType.NVarChar).Value =
-                IIf(String.IsNullOrEmpty(CStr(ValoresParametros(i))), DBNull.Value, ValoresParametros(i))
-            ' Only "OUT" gives an output parameter. "IN" and any other text give an input
-            ' parameter.
-            If TiposParametros(i) = "IN" Then
-                Command.Parameters(NombresParametros(i)).Direction = ParameterDirection.Input
-            ElseIf TiposParametros(i) = "OUT" Then
-                Command.Parameters(NombresParametros(i)).Direction = ParameterDirection.Output
-            Else
-                Command.Parameters(NombresParametros(i)).Direction = ParameterDirection.Input
-            End If
-        Next
-        DataAdapter = New SqlDataAdapter(Command)
-        DataSet = New DataSet()
-        DataAdapter.Fill(DataSet)
-        Me.SacarNulosDataSet(DataSet)
-        Me.CerrarConexion()
+        Try
+            Command = New SqlCommand(NombreStoredProcedure, Connection)
+            Command.CommandType = CommandType.StoredProcedure
+            ' All three collections are read with the same 1-based index, so each must have at least
+            ' as many items as NombresParametros.
+            For i As Integer = 1 To NombresParametros.Count
+                ' Every parameter is sent as NVarChar, an output one as nvarchar(max). A value that
+                ' is Nothing or empty is sent as DBNull.
+                Command.Parameters.Add(NombresParametros(i), SqlDbType.NVarChar).Value =
+                    IIf(String.IsNullOrEmpty(CStr(ValoresParametros(i))), DBNull.Value, ValoresParametros(i))
+                ' Only "OUT" gives an output parameter. "IN" and any other text give an input
+                ' parameter.
+                If TiposParametros(i) = "IN" Then
+                    Command.Parameters(NombresParametros(i)).Direction = ParameterDirection.Input
+                ElseIf TiposParametros(i) = "OUT" Then
+                    Command.Parameters(NombresParametros(i)).Direction = ParameterDirection.Output
+                    Command.Parameters(NombresParametros(i)).Size = -1
+                Else
+                    Command.Parameters(NombresParametros(i)).Direction = ParameterDirection.Input
+                End If
+            Next
+            DataAdapter = New SqlDataAdapter(Command)
+            DataSet = New DataSet()
+            DataAdapter.Fill(DataSet)
+            Me.SacarNulosDataSet(DataSet)
+        Finally
+            Me.CerrarConexion()
+        End Try
     End Sub
 
 
@@ -351,8 +362,9 @@ Public Class clsSQL
     End Sub
 
     ''' <summary>
-    ''' Only the first table is processed. In that table, nulls in string columns become "" and all
-    ''' other nulls become 0, and any later result sets keep their DBNull values.
+    ''' Only the first table is processed. In that table, nulls in string columns become "", in date
+    ''' columns Date.MinValue, in GUID columns Guid.Empty, in binary columns an empty array and all
+    ''' other nulls 0, and any later result sets keep their DBNull values.
     ''' </summary>
     Private Sub SacarNulosDataSet(ByRef DataSet1 As DataSet)
         If DataSet1.Tables.Count > 0 Then
@@ -361,6 +373,12 @@ Public Class clsSQL
                     If IsDBNull(DataRow(Columna)) Then
                         If Columna.DataType.ToString = "System.String" Then
                             DataRow(Columna) = ""
+                        ElseIf Columna.DataType.ToString = "System.DateTime" Then
+                            DataRow(Columna) = Date.MinValue
+                        ElseIf Columna.DataType.ToString = "System.Guid" Then
+                            DataRow(Columna) = Guid.Empty
+                        ElseIf Columna.DataType.ToString = "System.Byte[]" Then
+                            DataRow(Columna) = New Byte() {}
                         Else
                             DataRow(Columna) = 0
                         End If
@@ -379,7 +397,7 @@ Public Class clsSQL
         Query = "select sys.columns.name as Columna,sys.types.name as Tipo,sys.columns.is_identity as Identidad " &
                 " from sys.objects " & "Join sys.columns " &
                 "on sys.objects.object_id = sys.columns.object_id " & "join sys.types" &
-                " on sys.types.system_type_id = sys.columns.system_type_id " & "where type = 'U' " &
+                " on sys.types.user_type_id = sys.columns.user_type_id " & "where type = 'U' " &
                 "and sys.objects.name = '" & Replace(NombreTabla, "'", "''") & "'"
         ' This overwrites Me.DataSet with the column list.
         Me.EjecutarQuery(Query)

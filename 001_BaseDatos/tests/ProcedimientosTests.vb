@@ -27,6 +27,8 @@ Public Class ProcedimientosTests
         Assert.Equal(0, Sql.ObtenerValorParametroOutInteger("@NoExiste"))
         Assert.Equal("", Sql.ObtenerValorParametroOutString("@NoExiste"))
         Assert.Throws(Of SqlException)(Sub() Sql.LlamarStoredProcedure("NoExiste"))
+        Sql.LlamarStoredProcedure("AltaPersonal")
+        Assert.Equal(2, Sql.ObtenerValorParametroOutInteger("@Total"))
     End Sub
 
     <Fact>
@@ -34,9 +36,11 @@ Public Class ProcedimientosTests
         Dim Sql As clsSQL = NuevaBase("ProcedimientoColecciones")
         Sql.EjecutarQuery("CREATE PROCEDURE [dbo].[Buscar] @Nombre nvarchar(50), @Legajo nvarchar(10), @Resultado nvarchar(50) OUTPUT AS " &
                           "SET @Resultado = @Nombre || ' ' || coalesce(@Legajo, 'sin legajo'); SELECT @Resultado AS Resultado")
+        Dim Nombres As New Collection From {"@Nombre", "@Legajo", "@Resultado"}
+        Dim Tipos As New Collection From {"IN", "IN", "OUT"}
 
-        Sql.LlamarStoredProcedure("Buscar", New Collection From {"@Nombre", "@Legajo", "@Resultado"},
-                                  New Collection From {"Ana", "", "?"}, New Collection From {"IN", "IN", "OUT"})
+        Assert.Throws(Of SqlException)(Sub() Sql.LlamarStoredProcedure("NoExiste", Nombres, New Collection From {"Ana", "", ""}, Tipos))
+        Sql.LlamarStoredProcedure("Buscar", Nombres, New Collection From {"Ana", "", ""}, Tipos)
         Assert.Equal("Ana sin legajo", Sql.DataSet.Tables(0).Rows(0)("Resultado"))
         Assert.Equal("Ana sin legajo", Sql.ObtenerValorParametroOutString("@Resultado"))
     End Sub

@@ -22,6 +22,9 @@ Public Class clsAccessTests
         Dim Filas As DataRowCollection = Base.DataSet.Tables(0).Rows
         Assert.Equal({1, "Juan", New Date(2015, 4, 1, 10, 30, 0), CShort(12)}, Filas(0).ItemArray)
         Assert.Equal({2, "", Date.MinValue, CShort(0)}, Filas(1).ItemArray)
+        Assert.ThrowsAny(Of Exception)(Sub() Base.EjecutarQuery("SELECT * FROM NoExiste"))
+        Base.EjecutarQuery("SELECT Id FROM Internos")
+        Assert.Equal(2, Base.DataSet.Tables(0).Rows.Count)
         Assert.ThrowsAny(Of Exception)(Function() New clsAccess(Path.Combine(Path.GetTempPath(), "NoExiste.mdb"), Access2007))
     End Sub
 

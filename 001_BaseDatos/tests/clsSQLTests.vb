@@ -13,13 +13,15 @@ Public Class clsSQLTests
     Public Sub EjecutarQueryDevuelveLasFilasSinNulos()
         Dim Sql As clsSQL = NuevaBase("Consultas")
         Sql.EjecutarQuery("CREATE TABLE [Internos]] A] (Id int, Nombre nvarchar(50), Ingreso datetime, Activo bit)")
-        Sql.EjecutarQuery("INSERT INTO [Internos]] A] VALUES (1, 'O''Brien', '2015-04-01 10:30:00', 1); INSERT INTO [Internos]] A] (Id, Ingreso) VALUES (2, '2015-04-02')")
+        Sql.EjecutarQuery("INSERT INTO [Internos]] A] VALUES (1, 'O''Brien', '2015-04-01 10:30:00', 1); INSERT INTO [Internos]] A] (Id) VALUES (2)")
         Sql.EjecutarQuery("SELECT * FROM [Internos]] A] ORDER BY Id")
 
         Dim Filas As DataRowCollection = Sql.DataSet.Tables(0).Rows
         Assert.Equal(New Object() {1, "O'Brien", New Date(2015, 4, 1, 10, 30, 0), True}, Filas(0).ItemArray)
-        Assert.Equal(New Object() {2, "", New Date(2015, 4, 2), False}, Filas(1).ItemArray)
+        Assert.Equal(New Object() {2, "", Date.MinValue, False}, Filas(1).ItemArray)
         Assert.Throws(Of SqlException)(Sub() Sql.EjecutarQuery("SELECT * FROM NoExiste"))
+        Sql.EjecutarQuery("SELECT Id FROM [Internos]] A]")
+        Assert.Equal(2, Sql.DataSet.Tables(0).Rows.Count)
     End Sub
 
     <Fact>

@@ -26,6 +26,9 @@ Namespace Global.System.Data.OleDb
         End Property
 
         Sub Open()
+            If c_Sqlite IsNot Nothing Then
+                Throw New InvalidOperationException("The connection is already open.")
+            End If
             Dim Builder As New Common.DbConnectionStringBuilder()
             Builder.ConnectionString = ConnectionString
             Dim Ruta As String = CStr(Builder("Data Source"))

@@ -130,8 +130,8 @@ namespace SqlServerStandIn
             var db = new SqliteConnection("Data Source=" + Path.Combine(Carpeta, (baseDatos == "" ? "master" : baseDatos) + ".mdf") + ";Default Timeout=10");
             db.Open();
             Ejecutar(db, "ATTACH ':memory:' AS sys; CREATE TABLE sys.objects (object_id int, name nvarchar, type nvarchar); " +
-                "CREATE TABLE sys.columns (object_id int, name nvarchar, system_type_id nvarchar, is_identity bit); " +
-                "CREATE TABLE sys.types (system_type_id nvarchar PRIMARY KEY, name nvarchar)");
+                "CREATE TABLE sys.columns (object_id int, name nvarchar, system_type_id nvarchar, user_type_id nvarchar, is_identity bit); " +
+                "CREATE TABLE sys.types (system_type_id nvarchar, user_type_id nvarchar PRIMARY KEY, name nvarchar)");
             const string programa = "SQL Server stand-in";
             w.Write((byte)0xAD);
             w.Write((short)(1 + 4 + 1 + 2 * programa.Length + 4));
@@ -286,9 +286,12 @@ namespace SqlServerStandIn
             if (sql.IndexOf("sys.", StringComparison.OrdinalIgnoreCase) >= 0)
                 Ejecutar(db, "DELETE FROM sys.objects; DELETE FROM sys.columns; DELETE FROM sys.types; " +
                     "INSERT INTO sys.objects SELECT rowid, name, 'U' FROM main.sqlite_master WHERE type = 'table' AND name NOT LIKE 'sqlite!_%' ESCAPE '!' AND name <> '__procedimientos'; " +
-                    "INSERT INTO sys.columns SELECT o.object_id, c.name, lower(substr(c.type, 1, min(instr(c.type || ' ', ' '), instr(c.type || '(', '(')) - 1)), " +
-                    "instr(upper(c.type), 'IDENTITY') > 0 FROM sys.objects o JOIN pragma_table_info(o.name) c; " +
-                    "INSERT INTO sys.types SELECT DISTINCT system_type_id, system_type_id FROM sys.columns");
+                    "INSERT INTO sys.columns SELECT object_id, name, tipo, tipo, identidad FROM (SELECT o.object_id, c.name, " +
+                    "lower(substr(c.type, 1, min(instr(c.type || ' ', ' '), instr(c.type || '(', '(')) - 1)) AS tipo, " +
+                    "instr(upper(c.type), 'IDENTITY') > 0 AS identidad FROM sys.objects o JOIN pragma_table_info(o.name) c); " +
+                    // As on SQL Server, sysname shares its system_type_id with nvarchar.
+                    "INSERT INTO sys.types SELECT DISTINCT system_type_id, system_type_id, system_type_id FROM sys.columns " +
+                    "UNION SELECT 'nvarchar', 'sysname', 'sysname'");
             foreach (var sentencia in Sentencias(sql))
             {
                 var set = Regex.Match(sentencia, @"^SET\s+(@\w+)\s*=(.*)$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
