@@ -37,10 +37,11 @@ Public Class ProcedimientosTests
         Sql.EjecutarQuery("CREATE PROCEDURE [dbo].[Buscar] @Nombre nvarchar(50), @Legajo nvarchar(10), @Resultado nvarchar(50) OUTPUT AS " &
                           "SET @Resultado = @Nombre || ' ' || coalesce(@Legajo, 'sin legajo'); SELECT @Resultado AS Resultado")
         Dim Nombres As New Collection From {"@Nombre", "@Legajo", "@Resultado"}
+        Dim Valores As New Collection From {"Ana", "", ""}
         Dim Tipos As New Collection From {"IN", "IN", "OUT"}
 
-        Assert.Throws(Of SqlException)(Sub() Sql.LlamarStoredProcedure("NoExiste", Nombres, New Collection From {"Ana", "", ""}, Tipos))
-        Sql.LlamarStoredProcedure("Buscar", Nombres, New Collection From {"Ana", "", ""}, Tipos)
+        Assert.Throws(Of SqlException)(Sub() Sql.LlamarStoredProcedure("NoExiste", Nombres, Valores, Tipos))
+        Sql.LlamarStoredProcedure("Buscar", Nombres, Valores, Tipos)
         Assert.Equal("Ana sin legajo", Sql.DataSet.Tables(0).Rows(0)("Resultado"))
         Assert.Equal("Ana sin legajo", Sql.ObtenerValorParametroOutString("@Resultado"))
     End Sub
