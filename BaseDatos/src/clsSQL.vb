@@ -128,7 +128,6 @@ Public Class clsSQL
         Connection = New SqlConnection()
         ConnectionString = "Data Source=" & DataSource & ";Initial Catalog=" & NombreBase & ";Integrated Security=True"
         Connection.ConnectionString = ConnectionString
-        Me.Connection = Connection
         Try
             Me.AbrirConexion()
             Me.CerrarConexion()
@@ -141,7 +140,6 @@ Public Class clsSQL
         ' The credentials are concatenated into the string as given.
         ConnectionString = "Data Source=" & DataSource & ";Initial Catalog=" & NombreBase & ";User ID = " & Usuario & ";Password=" & Contraseña & ";"
         Connection.ConnectionString = ConnectionString
-        Me.Connection = Connection
         Try
             Me.AbrirConexion()
             Me.CerrarConexion()
@@ -154,7 +152,6 @@ Public Class clsSQL
         Connection = New SqlConnection()
         Me.ConnectionString = ConnectionString
         Connection.ConnectionString = Me.ConnectionString
-        Me.Connection = Connection
         Try
             Me.AbrirConexion()
             Me.CerrarConexion()
