@@ -1,5 +1,6 @@
 ''' <summary>
-''' ObtenerColumnas fills this from sys.columns and sys.types.
+''' clsSQL.ObtenerColumnas fills this from sys.columns and sys.types, clsAccess.ObtenerColumnas
+''' from the OLE DB schema.
 ''' </summary>
 Public Class Columna
     Private c_Nombre As String
@@ -22,7 +23,7 @@ Public Class Columna
     End Property
 
     ''' <summary>
-    ''' ObtenerColumnas never sets Flag.
+    ''' clsSQL.ObtenerColumnas never sets Flag; clsAccess.ObtenerColumnas puts COLUMN_FLAGS in it.
     ''' </summary>
     Private c_Flag As String
     Public Property Flag() As String
